@@ -26,7 +26,8 @@ Module MainModule
     Function Main(ByVal args As String()) As Integer
 
         ' Japanese source is read by default; a valid /enc: option replaces this before any file
-        ' is read.
+        ' is read. Code-page encodings such as this one need their provider registered first.
+        Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         FileEncoding = Encoding.GetEncoding("shift-jis")
 
         'mark start time
@@ -34,6 +35,9 @@ Module MainModule
 
         'parse commandline arguments
         ProcessArguments(args)
+
+        '/check verifies an existing report instead of scanning
+        If DoCheck Then Return CheckReport(OutFile)
 
         'add all root directories
         For Each dir As String In DirList
@@ -140,7 +144,7 @@ Module MainModule
         Console.WriteLine("                         (if omitted, current directory is assumed.)")
         Console.WriteLine("options:")
         Console.WriteLine("         /out:filename   name of the report file to be created. (If omitted,")
-        Console.WriteLine("                         creates VB6Analyzer.report in current directory.)")
+        Console.WriteLine("                         creates VB6Analyzer_Report.txt in current directory.)")
         Console.WriteLine("         /quiet          omits names of files being parsed")
         Console.WriteLine("         /enc:xxxxx      uses the specified encoding when reading files")
         Console.WriteLine("                         use /enc:shift-jis for dealing for Japanese source files")
@@ -169,6 +173,29 @@ Module MainModule
         Next
 
         Return sum
+    End Function
+
+    ''' <summary>
+    ''' Recomputes EvalSize of the text before the last checksum line and compares it with the
+    ''' number on that line; returns 0 when they match, else 1.
+    ''' </summary>
+    Private Function CheckReport(ByVal fileName As String) As Integer
+        Const CHECK_LINE As String = "Integrity checksum: "
+        Dim text As String
+        Try
+            text = IO.File.ReadAllText(fileName, Encoding.Unicode)
+        Catch ex As Exception
+            Console.WriteLine("UNABLE TO READ REPORT FILE: " & ex.Message)
+            Return 1
+        End Try
+
+        Dim pos As Integer = text.LastIndexOf(CHECK_LINE)
+        If pos >= 0 AndAlso EvalSize(text.Substring(0, pos)).ToString = text.Substring(pos + CHECK_LINE.Length).Trim Then
+            Console.WriteLine("Integrity check passed: {0}", fileName)
+            Return 0
+        End If
+        Console.WriteLine("Integrity check FAILED: {0}", fileName)
+        Return 1
     End Function
 
     Private Function GetSystemDescription() As String

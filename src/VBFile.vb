@@ -49,7 +49,7 @@ Public Class VBFile
     Private Const PATTERN_EMPTYLINE As String = "(?<=^|\n)[ \t]*\r?\n"
     Private Const PATTERN_JOINLINES As String = "\s+_[ \t]*\r?\n[ \t]*"
     Private Const PATTERN_REMARKS As String = "(?<=^|\n)[ \t]*('|Rem\b).*\r?\n"
-    Private Const PATTERN_EOLREMARKS As String = "('|\bRem\b).*(?=\r?\n)"    'excludes the newline
+    Private Const PATTERN_EOLREMARKS As String = "('|\bRem\b).*?(?=\r?\n)"    'excludes the newline
     Private Const PATTERN_HIDDEN As String = "(?<=^|\n)Attribute\b.*\r?\n"
     ''' <summary>
     ''' A doubled quote inside a literal is an escaped quote, so it does not end the string.

@@ -185,6 +185,14 @@ Public Class VBFileStats
         retval &= MakeDescriptionLine("CreateObject arguments", ComClassNames, True)
         retval &= MakeDescriptionLine("OLEDB providers", DataProviders, True)
 
+        ' Details: each file's statistics, then its components where it has any.
+        If showDetails Then
+            For Each vbf As VBFile In Files
+                retval &= vbf.GetStatsDescription()
+                If vbf.Components.Count > 0 Then retval &= vbf.GetCoomponentsDescription()
+            Next
+        End If
+
         ' The project list is always appended. With no projects it is just the opening and closing
         ' tags.
         retval &= GetProjectList()

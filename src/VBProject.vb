@@ -110,8 +110,9 @@ Public Class VBProject
     ''' Example: "..\forms\Main.frm" returns "Main".
     ''' </summary>
     Private Function GetBaseFileName(fileName As String) As String
-        ' Strip path and extension from the argument
-        fileName = Path.GetFileName(fileName)
+        ' Strip path and extension from the argument; VB6 writes "\", which only Windows reads
+        ' as a separator.
+        fileName = Path.GetFileName(fileName.Replace("\"c, "/"c))
         If fileName.Contains(".") Then
             ' Extensions
             fileName = Path.GetFileNameWithoutExtension(fileName)

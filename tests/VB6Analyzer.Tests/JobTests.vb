@@ -86,7 +86,8 @@ Public Class JobTests
         Dim run = RunAnalyzer(dir, ".", "/details", "/out:r.txt")
 
         Dim formBlock As String = "Main.frm (Form)" & vbCrLf & "  Code chars = "
-        Dim components As String = "  VB.CommandButton = 1" & vbCrLf & "  --> Total = 1" & vbCrLf & "./forms/Main.frx (Binary file)"
+        ' The form's components follow its last statistic; the summary block has them under its header.
+        Dim components As String = "  Total lines = 7" & vbCrLf & "  VB.CommandButton = 1" & vbCrLf & "  --> Total = 1" & vbCrLf
         For Each text As String In {run.Output, ReadReport(Path.Combine(dir, "r.txt"))}
             Assert.Contains(formBlock, text)
             Assert.Contains(components, text)

@@ -251,7 +251,7 @@ Public Class VBFile
         code = Regex.Replace(code, PATTERN_SPACES, "")
         ' Joins continued physical lines into one, so that a continued statement counts as one
         ' line and multi-line patterns can match it.
-        code = Regex.Replace(code, PATTERN_JOINLINES, "")
+        code = Regex.Replace(code, PATTERN_JOINLINES, " ")
 
         'Count empty lines and remove them from code
         CodeStats(STAT_EMPTYLINES) = Regex.Matches(code, PATTERN_EMPTYLINE).Count
@@ -294,12 +294,12 @@ Public Class VBFile
         'Collect CreateObject statements
         Dim cls As String, m3 As Match
         ' Must run before strings are masked, because the class name is a literal. A call whose
-        ' argument is not a single literal is counted under "<stringexpression>".
+        ' argument is not a single literal is counted under KEY_CREATEOBJECTEXPRESSION.
         For Each m3 In Regex.Matches(code, PATTERN_CREATEOBJECT, RegexOptions.IgnoreCase)
             m = m3
             cls = m.Groups("classname").Value
             If cls.Length = 0 Then
-                cls = ("<stringexpression>")
+                cls = KEY_CREATEOBJECTEXPRESSION
             End If
             ComClassNames.Increment(cls, 1)
         Next

@@ -220,7 +220,7 @@ Public Class VBFileStats
     ''' </summary>
     Private Function MakePlural(text As String) As String
         If text.EndsWith(">") Then Return text
-        If text.EndsWith("y") Then Return text & "ies"
+        If text.EndsWith("y") Then Return text.Substring(0, text.Length - 1) & "ies"
         If text.EndsWith("s") Then Return text & "es"
         Return text & "s"
     End Function

@@ -17,7 +17,7 @@ Public Class JobTests
         Assert.Contains(report.Substring(0, pos), run.Output)
         Assert.DoesNotContain("Integrity checksum", run.Output)
         For Each expected As String In {"Exe = 1" & vbCrLf & "  --> Total = 1 (1 groups)", "Binary files = 1", "Forms = 1",
-                                        "VB.CommandButton = 1", "GetTickCount (kernel32) = 1", "MultiUse = 1",
+                                        "VB.CommandButton = 1", "GetTickCount (kernel32) = 1", "Sleep (kernel32) = 1", "MultiUse = 1",
                                         "<ProjectList>" & Environment.NewLine & "App=F:Main;M:Globals;C:CUser"}
             Assert.Contains(expected, report)
         Next

@@ -21,7 +21,7 @@ Public Module TestSupport
 
     ''' <summary>
     ''' A project group, a project, a form with a control and its .frx in a subfolder, a module
-    ''' with a Declare and a MultiUse class.
+    ''' with two Declares, one continued onto a second line, and a MultiUse class.
     ''' </summary>
     Public Function MakeSampleTree() As String
         Dim dir As String = NewFolder()
@@ -33,7 +33,8 @@ Public Module TestSupport
                 "Attribute VB_Name = ""frmMain""" & vbLf & "Option Explicit" & vbLf)
         File.WriteAllBytes(Path.Combine(dir, "forms/Main.frx"), New Byte() {1, 2, 3, 0, 5})
         WriteVB(dir, "Globals.bas", "Attribute VB_Name = ""Globals""" & vbLf & "Option Explicit" & vbLf &
-                "Public Declare Function GetTickCount Lib ""kernel32"" () As Long" & vbLf)
+                "Public Declare Function GetTickCount Lib ""kernel32"" () As Long" & vbLf &
+                "Public Declare Sub Sleep _" & vbLf & "    Lib ""kernel32"" (ByVal ms As Long)" & vbLf)
         WriteVB(dir, "CUser.cls", ClassText("False", "True", "True", -1))
         Return dir
     End Function

@@ -17,6 +17,8 @@ Module MainModule
     Private DoDetails As Boolean
     Private DoCheck As Boolean
     Private FileEncoding As Encoding = Nothing
+    'Label of the report's last line, written by Main and read back by /check
+    Private Const CHECKSUM_LABEL As String = "Integrity checksum: "
 
 
     ''' <summary>
@@ -69,7 +71,7 @@ Module MainModule
         If Not DoQuiet Then Console.WriteLine(report)
 
         'add integrity check
-        report &= String.Format("Integrity checksum: {0}{1}", EvalSize(report), vbCrLf)
+        report &= String.Format(CHECKSUM_LABEL & "{0}{1}", EvalSize(report), vbCrLf)
 
         'write the output file
         Try
@@ -180,7 +182,6 @@ Module MainModule
     ''' number on that line; returns 0 when they match, else 1.
     ''' </summary>
     Private Function CheckReport(ByVal fileName As String) As Integer
-        Const CHECK_LINE As String = "Integrity checksum: "
         Dim text As String
         Try
             text = IO.File.ReadAllText(fileName, Encoding.Unicode)
@@ -189,8 +190,8 @@ Module MainModule
             Return 1
         End Try
 
-        Dim pos As Integer = text.LastIndexOf(CHECK_LINE)
-        If pos >= 0 AndAlso EvalSize(text.Substring(0, pos)).ToString = text.Substring(pos + CHECK_LINE.Length).Trim Then
+        Dim pos As Integer = text.LastIndexOf(CHECKSUM_LABEL)
+        If pos >= 0 AndAlso EvalSize(text.Substring(0, pos)).ToString = text.Substring(pos + CHECKSUM_LABEL.Length).Trim Then
             Console.WriteLine("Integrity check passed: {0}", fileName)
             Return 0
         End If

@@ -475,7 +475,7 @@ Public Class VBFile
         Return s
     End Function
 
-    Public Function GetCoomponentsDescription() As String
+    Public Function GetComponentsDescription() As String
         Return Components.GetDescription("  ", True)
     End Function
 

@@ -189,7 +189,7 @@ Public Class VBFileStats
         If showDetails Then
             For Each vbf As VBFile In Files
                 retval &= vbf.GetStatsDescription()
-                If vbf.Components.Count > 0 Then retval &= vbf.GetCoomponentsDescription()
+                If vbf.Components.Count > 0 Then retval &= vbf.GetComponentsDescription()
             Next
         End If
 

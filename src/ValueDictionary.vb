@@ -30,20 +30,20 @@ Public Class ValueDictionary
     End Class
 
     Sub New()
-        'pass the custom comparer to the Base costructor
+        'pass the custom comparer to the Base constructor
         MyBase.New(New CaseInsensitiveStringComparer)
     End Sub
 
     ''' <summary>
-    ''' adds a number to the current progID counter
+    ''' adds a number to the counter of a key
     ''' </summary>
-    ''' <param name="progId"></param>
+    ''' <param name="key"></param>
     ''' <remarks></remarks>
-    Sub Increment(ByVal progId As String, Optional ByVal value As Long = 1)
+    Sub Increment(ByVal key As String, Optional ByVal value As Long = 1)
         ' Existing keys go through the default property, so a total reaching zero removes the key;
         ' a new key is stored even when value is 0.
-        If Not ContainsKey(progId) Then Add(progId, value) _
-        Else Me(progId) += value
+        If Not ContainsKey(key) Then Add(key, value) _
+        Else Me(key) += value
     End Sub
 
     ''' <summary>

@@ -71,7 +71,7 @@ Module MainModule
         If Not DoQuiet Then Console.WriteLine(report)
 
         'add integrity check
-        report &= String.Format(CHECKSUM_LABEL & "{0}{1}", EvalSize(report), vbCrLf)
+        report &= String.Format(CHECKSUM_LABEL & "{0}{1}", EvalChecksum(report), vbCrLf)
 
         'write the output file
         Try
@@ -165,7 +165,7 @@ Module MainModule
     ''' Weights each character code by its position, cycling 1 to 131; e.g. "AB" gives 65*1 + 66*2 =
     ''' 197, and the 132nd character is weighted 1 again.
     ''' </summary>
-    Private Function EvalSize(ByVal text As String) As Long
+    Private Function EvalChecksum(ByVal text As String) As Long
 
         Dim count As Integer
         Dim sum As Long = 0
@@ -178,7 +178,7 @@ Module MainModule
     End Function
 
     ''' <summary>
-    ''' Recomputes EvalSize of the text before the last checksum line and compares it with the
+    ''' Recomputes EvalChecksum of the text before the last checksum line and compares it with the
     ''' number on that line; returns 0 when they match, else 1.
     ''' </summary>
     Private Function CheckReport(ByVal fileName As String) As Integer
@@ -191,7 +191,7 @@ Module MainModule
         End Try
 
         Dim pos As Integer = text.LastIndexOf(CHECKSUM_LABEL)
-        If pos >= 0 AndAlso EvalSize(text.Substring(0, pos)).ToString = text.Substring(pos + CHECKSUM_LABEL.Length).Trim Then
+        If pos >= 0 AndAlso EvalChecksum(text.Substring(0, pos)).ToString = text.Substring(pos + CHECKSUM_LABEL.Length).Trim Then
             Console.WriteLine("Integrity check passed: {0}", fileName)
             Return 0
         End If

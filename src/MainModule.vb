@@ -1,8 +1,5 @@
 Imports System.Text
 Imports System.IO
-Imports <xmlns:ns="http://vb6analyzer.example/namespaces/01/config">
-Imports System.Reflection
-Imports System.Xml.XPath
 
 Module MainModule
 

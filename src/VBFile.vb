@@ -234,7 +234,6 @@ Public Class VBFile
         'this method removes all the remarks from the code
 
         Dim m As Match
-        Dim s As String
         Dim totalChars As Integer
 
         'Evaluate total size
@@ -282,21 +281,17 @@ Public Class VBFile
             Declares.Increment(desc, 1)
         Next
         'Collect OLEDB providers
-        Dim m2 As Match
         ' Searches the whole raw text rather than code, so that connection strings set in the
         ' designer section are found too.
-        For Each m2 In Regex.Matches(text, PATTERN_OLEDBPROVIDERS, RegexOptions.IgnoreCase)
-            m = m2
-            s = m.Groups("provider").Value
-            DataProviders.Increment(s, 1)
+        For Each m In Regex.Matches(text, PATTERN_OLEDBPROVIDERS, RegexOptions.IgnoreCase)
+            DataProviders.Increment(m.Groups("provider").Value, 1)
         Next
 
         'Collect CreateObject statements
-        Dim cls As String, m3 As Match
+        Dim cls As String
         ' Must run before strings are masked, because the class name is a literal. A call whose
         ' argument is not a single literal is counted under KEY_CREATEOBJECTEXPRESSION.
-        For Each m3 In Regex.Matches(code, PATTERN_CREATEOBJECT, RegexOptions.IgnoreCase)
-            m = m3
+        For Each m In Regex.Matches(code, PATTERN_CREATEOBJECT, RegexOptions.IgnoreCase)
             cls = m.Groups("classname").Value
             If cls.Length = 0 Then
                 cls = KEY_CREATEOBJECTEXPRESSION
@@ -403,15 +398,15 @@ Public Class VBFile
     End Sub
 
     Private Sub AnalyzeDesignerCode(ByVal desCode As String)
-        Dim m As Match, progid As String, m2 As Match
+        Dim m As Match, progid As String
 
         For Each m In Regex.Matches(desCode, PATTERN_COMPONENT, RegexOptions.IgnoreCase)
             progid = m.Groups("progid").Value
             Components.Increment(progid, 1)
         Next
 
-        For Each m2 In Regex.Matches(desCode, PATTERN_CONTROLPROPERTIES, RegexOptions.IgnoreCase)
-            Properties.Increment(m2.Value, 1)
+        For Each m In Regex.Matches(desCode, PATTERN_CONTROLPROPERTIES, RegexOptions.IgnoreCase)
+            Properties.Increment(m.Value, 1)
         Next
     End Sub
 
